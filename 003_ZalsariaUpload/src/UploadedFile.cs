@@ -117,8 +117,7 @@ namespace Zalsaria.Upload
         public double DonePercents
         {
             get {
-                double c = (double) stazeno_bytu / (double) celkem_bytu;
-                return Math.Min(c, 0.5);
+                return (double) stazeno_bytu / (double) celkem_bytu;
             }
         }
 
@@ -141,7 +140,7 @@ namespace Zalsaria.Upload
         public int BytesDone
         {
             get {
-                return Math.Min(stazeno_bytu, celkem_bytu / 2);
+                return stazeno_bytu;
             }
         }
 
@@ -151,7 +150,7 @@ namespace Zalsaria.Upload
         public string BytesDoneString
         {
             get {
-                return FormatBytes(Math.Min(stazeno_bytu, celkem_bytu / 2));
+                return FormatBytes(stazeno_bytu);
             }
         }
 
