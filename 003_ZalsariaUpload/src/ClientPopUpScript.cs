@@ -168,12 +168,12 @@ namespace Zalsaria.Upload
             RandomNumberGenerator.Create().GetNonZeroBytes(bs);
             foreach (byte c in bs)
             {
-                if (c < 10) upload_guid += "0";
+                if (c < 16) upload_guid += "0";
                 upload_guid += c.ToString("x");
             }
 
             // získání formu dané stránky
-            Control p = this.control.Parent;
+            Control p = this.control != null ? this.control.Parent : this.stranka.Form;
             while (!(p is HtmlForm)) p = p.Parent;
 
             // generování scriptu
@@ -199,7 +199,8 @@ namespace Zalsaria.Upload
             b.Append("\t\t}\n");
             if (generovat_post_back && control!=null)
                 b.Append("\t"+stranka.GetPostBackClientEvent(control, "click")+";\n");
-            if (generovat_script_tagy) b.Append("}\n//-->\n</script>");
+            if (generovat_funkci) b.Append("}\n");
+            if (generovat_script_tagy) b.Append("//-->\n</script>");
             return b.ToString();
         }
 
