@@ -23,12 +23,12 @@ Public Class _Default
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         'Put user code to initialize the page here
-        If Me.IsPostBack And Request.Files.Count > 0 Then
+        ' Read the statistics into upl before RemoveFile is called with the same GUID.
+        Dim upl As UploadedFile = UploadModule.GetFile(submit_btn.UploadGUID)
+        If Me.IsPostBack And Request.Files.Count > 0 AndAlso upl IsNot Nothing Then
 
             result.Visible = True
 
-            ' Read the statistics into upl before RemoveFile is called with the same GUID.
-            Dim upl As UploadedFile = UploadModule.GetFile(submit_btn.UploadGUID)
             ' The DONE key set below must match the "UPLD" + id + "DONE" key that Progress.aspx.vb
             ' checks.
             UploadModule.RemoveFile(submit_btn.UploadGUID)

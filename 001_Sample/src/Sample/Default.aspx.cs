@@ -27,11 +27,11 @@ namespace Sample
             // pokud je to zpetny postback (tj. druhy napr. po odeslani formulare)
             if (IsPostBack)
             {
-                if (Request.Files.Count > 0)
+                // Read the upload statistics before RemoveFile drops them for this UploadGUID.
+                Zalsaria.Upload.UploadedFile file_up = Zalsaria.Upload.UploadModule.GetFile(submit_btn.UploadGUID);
+                if (Request.Files.Count > 0 && file_up != null)
                 { // a existuje dokonceny upload, zobraz pripadne vysledky
                     result.Visible = true;
-                    // Read the upload statistics before RemoveFile drops them for this UploadGUID.
-                    Zalsaria.Upload.UploadedFile file_up = Zalsaria.Upload.UploadModule.GetFile(submit_btn.UploadGUID);
                     Zalsaria.Upload.UploadModule.RemoveFile(submit_btn.UploadGUID);
                     // Progress.aspx polls for this session key, built from the same UPLD prefix
                     // and DONE suffix, and closes the pop-up when it appears.
