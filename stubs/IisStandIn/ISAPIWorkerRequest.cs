@@ -10,10 +10,13 @@ namespace System.Web.Hosting
 {
     public class ISAPIWorkerRequest : HttpWorkerRequest
     {
+        // UploadModule sets these by reflection; the body is served from the first three.
         private int _contentAvailLength;
         private int _contentTotalLength;
         private byte[] _preloadedContent;
+#pragma warning disable 169
         private bool _preloadedContentRead;
+#pragma warning restore 169
 
         private readonly TcpClient client;
         private readonly NetworkStream stream;
@@ -75,14 +78,11 @@ namespace System.Web.Hosting
 
         public override byte[] GetPreloadedEntityBody() { return _preloadedContent; }
         public override bool IsEntireEntityBodyIsPreloaded() { return _contentAvailLength == _contentTotalLength; }
-        public override int GetTotalEntityBodyLength() { return _contentTotalLength; }
 
-        public override int ReadEntityBody(byte[] buffer, int size) { return ReadEntityBody(buffer, 0, size); }
-
-        public override int ReadEntityBody(byte[] buffer, int offset, int size)
+        public override int ReadEntityBody(byte[] buffer, int size)
         {
             if (unread <= 0) return 0;
-            int n = stream.Read(buffer, offset, Math.Min(size, unread));
+            int n = stream.Read(buffer, 0, Math.Min(size, unread));
             unread -= n;
             return n;
         }
@@ -124,8 +124,6 @@ namespace System.Web.Hosting
         public override int GetLocalPort() { return ((IPEndPoint) client.Client.LocalEndPoint).Port; }
         public override string GetRemoteAddress() { return ((IPEndPoint) client.Client.RemoteEndPoint).Address.ToString(); }
         public override int GetRemotePort() { return ((IPEndPoint) client.Client.RemoteEndPoint).Port; }
-        public override string GetServerName() { return GetLocalAddress(); }
-        public override bool IsClientConnected() { return client.Connected; }
 
         public override void SendStatus(int statusCode, string statusDescription) { status = statusCode + " " + statusDescription; }
         public override void SendKnownResponseHeader(int index, string value) { SendUnknownResponseHeader(GetKnownResponseHeaderName(index), value); }
@@ -164,10 +162,6 @@ namespace System.Web.Hosting
             responseBody.WriteTo(stream);
             responseBody.SetLength(0);
         }
-
-        public override bool HeadersSent() { return headersSent; }
-
-        public override void CloseConnection() { client.Close(); }
 
         public override void EndOfRequest()
         {
