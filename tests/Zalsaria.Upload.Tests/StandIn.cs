@@ -47,6 +47,7 @@ namespace Zalsaria.Upload.Tests
         {
             using (TcpClient client = new TcpClient("127.0.0.1", port))
             {
+                client.ReceiveTimeout = 60000;
                 NetworkStream stream = client.GetStream();
                 byte[] head = Encoding.ASCII.GetBytes(verb + " " + path + " HTTP/1.1\r\nHost: 127.0.0.1\r\nContent-Length: " + body.Length
                     + (contentType == null ? "" : "\r\nContent-Type: " + contentType)
