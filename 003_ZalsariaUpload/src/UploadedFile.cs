@@ -241,6 +241,7 @@ namespace Zalsaria.Upload
         public TimeSpan TimeLeft
         {
             get {
+                if (vazena_rychlost <= 0) return TimeSpan.Zero;
                 return new TimeSpan(
                     (long)((celkem_bytu - stazeno_bytu) / vazena_rychlost * 10 * 1e6));
             }

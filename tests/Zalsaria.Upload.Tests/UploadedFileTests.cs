@@ -35,6 +35,7 @@ namespace Zalsaria.Upload.Tests
         [Fact]
         public void TimeLeftDividesTheRestByTheSpeedWeightedOverThePolls()
         {
+            Assert.Equal("0:00", new UploadedFile(10000).TimeLeftString);
             UploadedFile file = new UploadedFile(10000);
             file.UpdateProgress(1000);
             Thread.Sleep(100);
