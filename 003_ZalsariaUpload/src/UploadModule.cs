@@ -200,7 +200,7 @@ namespace Zalsaria.Upload
             uploaded_files[upload_guid] = info;
 
             // načtení dat
-            byte[] preloaded_content = hwr.GetPreloadedEntityBody();
+            byte[] preloaded_content = hwr.GetPreloadedEntityBody() ?? new byte[0];
             remaining -= preloaded_content.Length;
             Array.Copy(preloaded_content, 0, total, 0, preloaded_content.Length);
             info.UpdateProgress(preloaded_content.Length);

@@ -76,7 +76,8 @@ namespace System.Web.Hosting
             return -1;
         }
 
-        public override byte[] GetPreloadedEntityBody() { return _preloadedContent; }
+        // As IIS's, none when nothing of the body came with the headers.
+        public override byte[] GetPreloadedEntityBody() { return _contentAvailLength > 0 ? _preloadedContent : null; }
         public override bool IsEntireEntityBodyIsPreloaded() { return _contentAvailLength == _contentTotalLength; }
 
         public override int ReadEntityBody(byte[] buffer, int size)

@@ -50,6 +50,15 @@ namespace Zalsaria.Upload.Tests
         }
 
         [Fact]
+        public void UploadWhoseBodyFollowsTheHeadersLaterArrivesWhole()
+        {
+            string page = host.Fetch("/Default.aspx", null);
+            byte[] body = StandIn.Upload(page, "later.txt", "x");
+            string back = host.Send("POST", "/Default.aspx?UPLID=" + StandIn.Match(page, "'UPLID=([0-9a-f]{20})'"), null, StandIn.ContentType, body, 0, delegate { Thread.Sleep(200); });
+            Assert.Contains("id=\"file_name\">later.txt<", back);
+        }
+
+        [Fact]
         public void NoFileChosenPostsBackWithoutResultOrError()
         {
             string page = host.Fetch("/Default.aspx", null);
