@@ -184,6 +184,11 @@ namespace Zalsaria.Upload
 
             IServiceProvider workerRequest = (IServiceProvider) HttpContext.Current;
             HttpWorkerRequest hwr = (HttpWorkerRequest) workerRequest.GetService(typeof(HttpWorkerRequest));
+            // musíme k tomu lízt až do samý stopy; bez ní tělo nepředáme dál, tak ho ani nečteme:
+            Type t = hwr.GetType();
+            while (t != null && t.FullName != "System.Web.Hosting.ISAPIWorkerRequest")
+                t = t.BaseType;
+            if (t == null) return;
 
             int total_len = request.ContentLength;
             if (total_len < 0) return;
@@ -217,11 +222,6 @@ namespace Zalsaria.Upload
 
             // a teď test vystřídáme diverzí, která celý systém málem rozválí... Je to venkoncem požehnání
             // poslat to celý fajn dál.
-
-            // musíme k tomu lízt až do samý stopy:
-            Type t = hwr.GetType();
-            while (t.FullName != "System.Web.Hosting.ISAPIWorkerRequest")
-                t = t.BaseType;
 
             BindingFlags fl = (BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic);
             t.GetField("_contentAvailLength", fl).SetValue(hwr, total_len);
