@@ -165,7 +165,7 @@ namespace Zalsaria.Upload
             // získaní unikátního ID calende s uploadem
             byte[] bs = new byte[10];
             upload_guid = string.Empty;
-            RandomNumberGenerator.Create().GetNonZeroBytes(bs);
+            using (RandomNumberGenerator rng = RandomNumberGenerator.Create()) rng.GetNonZeroBytes(bs);
             foreach (byte c in bs)
             {
                 if (c < 16) upload_guid += "0";

@@ -93,8 +93,8 @@ namespace Zalsaria.Upload
                     p = header.IndexOf('=', p);
                     if (p<0) return null;
                     int q = header.IndexOf(';', p);
-                    if (q<0) q = header.Length - 1;
-                    return header.Substring(p+1, q-p);
+                    if (q<0) q = header.Length;
+                    return header.Substring(p+1, q-p-1);
                 } else {
                     p = header.IndexOf(';', p);
                     if (p<0) return null;
