@@ -170,7 +170,6 @@ namespace Zalsaria.Upload
             HttpApplication app = (HttpApplication) source;
             HttpContext context = app.Context;
             HttpRequest request = context.Request;
-            HttpResponse response = context.Response;
 
             // první postup: je to Client-Pull(TM)?
             string upload_guid = request.QueryString["UPLID"];
@@ -182,8 +181,8 @@ namespace Zalsaria.Upload
             if (request.HttpMethod != "POST") return;
             if (request.ContentType==null || !request.ContentType.StartsWith("multipart/form-data")) return;
 
-            IServiceProvider workerRequest = (IServiceProvider) HttpContext.Current;
-            HttpWorkerRequest hwr = (HttpWorkerRequest) workerRequest.GetService(typeof(HttpWorkerRequest));
+            IServiceProvider provider = (IServiceProvider) HttpContext.Current;
+            HttpWorkerRequest hwr = (HttpWorkerRequest) provider.GetService(typeof(HttpWorkerRequest));
             // musíme k tomu lízt až do samý stopy; bez ní tělo nepředáme dál, tak ho ani nečteme:
             Type t = hwr.GetType();
             while (t != null && t.FullName != "System.Web.Hosting.ISAPIWorkerRequest")
@@ -193,7 +192,7 @@ namespace Zalsaria.Upload
             int total_len = request.ContentLength;
             if (total_len < 0) return;
             HttpRuntimeSection runtime = context.GetSection("system.web/httpRuntime") as HttpRuntimeSection;
-            if (runtime != null && (long) total_len > (long) runtime.MaxRequestLength * 1024) return;
+            if (runtime != null && total_len > (long) runtime.MaxRequestLength * 1024) return;
             int remaining = total_len;
             byte[] total = new byte[total_len];
             int pos = 0;
