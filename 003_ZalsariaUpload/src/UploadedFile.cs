@@ -117,7 +117,7 @@ namespace Zalsaria.Upload
         public double DonePercents
         {
             get {
-                return (double) stazeno_bytu / (double) celkem_bytu;
+                return (double) stazeno_bytu / celkem_bytu;
             }
         }
 
@@ -243,7 +243,7 @@ namespace Zalsaria.Upload
             get {
                 if (vazena_rychlost <= 0) return TimeSpan.Zero;
                 return new TimeSpan(
-                    (long)((celkem_bytu - stazeno_bytu) / vazena_rychlost * 10 * 1e6));
+                    (long)((celkem_bytu - stazeno_bytu) / vazena_rychlost * TimeSpan.TicksPerSecond));
             }
         }
 
